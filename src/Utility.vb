@@ -12,8 +12,7 @@ Public Class Utility
         Try
             Dim FileName As String
 
-            ' The folder is created on demand here. The event and transaction logs below rely on
-            ' it already existing.
+            ' The folder is created on demand here, as in the event and transaction logs below.
             Dim folderPath As String = Application.StartupPath + "\Log"
             If Not Directory.Exists(folderPath) Then Directory.CreateDirectory(folderPath)
             ' One file per day, named with a yyyyMMdd stamp, so entries from one day share a file.
@@ -41,8 +40,7 @@ Public Class Utility
 
         Dim objStreamWriter As StreamWriter
         Try
-            ' If the Log folder does not exist, the writer throws. The entry is then lost without
-            ' notice.
+            Directory.CreateDirectory(Application.StartupPath + "\Log")
             Dim folderPath As String = Application.StartupPath + "\Log\Event_Log_" & Date.Now.ToString("yyyyMMdd") & ".txt"
             If (System.IO.File.Exists(folderPath)) Then
                 objStreamWriter = New StreamWriter(folderPath, True)
@@ -62,6 +60,7 @@ Public Class Utility
         Dim cmdText As String = ""
         Dim objStreamWriter As StreamWriter
         Try
+            Directory.CreateDirectory(Application.StartupPath + "\Log")
             Dim folderPath As String = Application.StartupPath + "\Log\Trans_" & Date.Now.ToString("yyyyMMdd") & ".txt"
             If (System.IO.File.Exists(folderPath)) Then
                 objStreamWriter = New StreamWriter(folderPath, True)
