@@ -53,7 +53,7 @@ Module Program
     ''' the UBL JSON, hashes and encodes it, posts it, and records the outcome. On acceptance it
     ''' also fetches the details and stores the QR. Exceptions are logged and never rethrown.
     ''' </summary>
-    Private Sub Func_SendInvoice()
+    Friend Sub Func_SendInvoice()
         Dim Obj_Service = New CloudAPI.Service1Client
 
         Dim strMethodLog As String
@@ -2432,7 +2432,7 @@ Module Program
                         End If
                         ' The file name is the document uuid, so a repeat lookup for the same
                         ' document overwrites the same file.
-                        strFile = "QR\" & strUuid & ".jpg"
+                        strFile = Path.Combine("QR", strUuid & ".jpg")
                         ' Scale is 10 pixels per module with a 3-module border on each side. A
                         ' version 5 code has 37 modules, giving (37 + 2 × 3) × 10 = 430 pixels per
                         ' side.

@@ -1,0 +1,134 @@
+Imports Newtonsoft.Json.Linq
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' One send pass (Func_SendInvoice) at a time against both stand-ins, started anew for each test
+''' from the sample data and the addresses in the tests' own config (src/App.config).
+''' </summary>
+Public Class SendInvoiceTests
+    Implements IDisposable
+
+    Private ReadOnly Cloud As CloudService
+    Private ReadOnly Api As TaxApi
+
+    Public Sub New()
+        Dim settings As New StandInSettings(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile)
+        Cloud = New CloudService(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleData.xml"))
+        Cloud.Start(settings.CloudAddress)
+        Api = New TaxApi(settings.ClientId, settings.ClientSecret)
+        Api.Start(settings.ApiBaseUrl)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Cloud.Stop()
+        Api.Stop()
+    End Sub
+
+    Private Function Invoice(number As String) As DataRow
+        Return Cloud.Data.Tables("Invoice").Select("H_E_InvoiceNumber = '" & number & "'")(0)
+    End Function
+
+    Private Function ErrorLog() As String
+        Dim file As String = Path.Combine(Application.StartupPath, "Log", "Error_" & Date.Now.ToString("yyyyMMdd") & ".Log")
+        Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+    End Function
+
+    Private Function Submitted(number As String) As JObject
+        Return Api.Accepted.Values.Single(Function(d) d.Value(Of String)("internalId") = number)("document")
+    End Function
+
+    <Fact>
+    Public Sub FullInvoiceIsSubmittedAcceptedAndItsDocumentDataStored()
+        Program.Func_SendInvoice()
+
+        Dim row = Invoice("INV-1001")
+        Assert.Equal("202", row("StatusCode"))
+        Dim document = Submitted("INV-1001")
+        Assert.Equal(row("UUID"), Api.Accepted.Single().Key)
+        Assert.DoesNotContain("P__P", document.ToString())
+        Assert.Equal("urn:oasis:names:specification:ubl:schema:xsd:Invoice-2", document.Value(Of String)("_D"))
+        Assert.Equal("urn:oasis:names:specification:ubl:schema:xsd:CommonAggregateComponents-2", document.Value(Of String)("_A"))
+        Assert.Equal("urn:oasis:names:specification:ubl:schema:xsd:CommonBasicComponents-2", document.Value(Of String)("_B"))
+        Dim inv = document("Invoice")(0)
+        Assert.Equal("2026-12-14", CStr(inv.SelectToken("IssueDate[0]._")))
+        Assert.Equal("09:30:00Z", CStr(inv.SelectToken("IssueTime[0]._")))
+        Assert.Equal("BRN", CStr(inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification[1].ID[0].schemeID")))
+        Assert.Equal("201901234567", CStr(inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification[1].ID[0]._")))
+        Assert.Equal("202001234568", CStr(inv.SelectToken("AccountingCustomerParty[0].Party[0].PartyIdentification[1].ID[0]._")))
+        Assert.Equal(4, inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification").Count())
+        For Each section In {"InvoicePeriod", "BillingReference", "Delivery", "PaymentMeans", "PaymentTerms", "PrepaidPayment", "TaxTotal", "LegalMonetaryTotal", "TaxExchangeRate"}
+            Assert.NotNull(inv(section))
+        Next
+        Assert.Equal({"CustomsImportForm", "FreeTradeAgreement", "K2", ""}, inv("AdditionalDocumentReference").Select(Function(d) CStr(d.SelectToken("DocumentType[0]._"))))
+        Assert.Equal({False, True}, inv("AllowanceCharge").Select(Function(a) CBool(a.SelectToken("ChargeIndicator[0]._"))))
+        Assert.Equal({"1", "2"}, inv("InvoiceLine").Select(Function(l) CStr(l.SelectToken("ID[0]._"))))
+        Assert.Equal(1, Cloud.Data.Tables("Token").Rows.Count)
+        Assert.Equal(CStr(Api.Accepted.Single().Value("longId")), row("LongID"))
+        Assert.Contains("""status"":""Valid""", row("DocDetails"))
+        Assert.True(File.Exists(row("ImageFile")))
+        Assert.False(File.Exists(Path.Combine("QR", row("UUID") & ".jpg")))
+    End Sub
+
+    <Fact>
+    Public Sub SecondInvoiceReusesTheStoredTokenAndLeavesItsEmptyPartsOut()
+        Program.Func_SendInvoice()
+        Program.Func_SendInvoice()
+
+        Assert.Equal(1, Api.TokenRequests)
+        Assert.Equal("202", Invoice("INV-1002")("StatusCode"))
+        Dim inv = Submitted("INV-1002")("Invoice")(0)
+        For Each section In {"Delivery", "PaymentMeans", "PaymentTerms", "PrepaidPayment", "AllowanceCharge"}
+            Assert.Null(inv(section))
+        Next
+        Assert.Null(inv.SelectToken("AccountingSupplierParty[0].AdditionalAccountID"))
+        Assert.Equal(2, inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification").Count())
+        Assert.Equal("", CStr(inv.SelectToken("InvoicePeriod[0].StartDate[0]._")))
+    End Sub
+
+    <Fact>
+    Public Sub RejectedSubmissionRecordsItsStatusCodeAndBody()
+        Program.Func_SendInvoice()
+        Invoice("INV-1001")("StatusCode") = DBNull.Value
+
+        Program.Func_SendInvoice()
+
+        Dim row = Invoice("INV-1001")
+        Assert.Equal("422", row("StatusCode"))
+        Assert.Contains("""statusCode"":422", row("StatusContent"))
+        Assert.Contains("Duplicate", row("StatusContent"))
+        Assert.Equal("", row("UUID"))
+    End Sub
+
+    <Fact>
+    Public Sub WrongCredentialsSubmitNothingAndLogTheRefusal()
+        Dim secret = Module1._clientSecret
+        Module1._clientSecret = "wrong"
+        Try
+            Program.Func_SendInvoice()
+        Finally
+            Module1._clientSecret = secret
+        End Try
+
+        Assert.Equal(1, Api.TokenRequests)
+        Assert.Equal(0, Api.Submissions)
+        Assert.True(IsDBNull(Invoice("INV-1001")("StatusCode")))
+        Assert.Equal(0, Cloud.Data.Tables("Token").Rows.Count)
+        Assert.Contains("LoginAsTaxpayerSystem - {""error"":""invalid_client""}", ErrorLog())
+    End Sub
+
+    <Fact>
+    Public Sub EmptyQueuePostsNothing()
+        For Each row As DataRow In Cloud.Data.Tables("Invoice").Rows
+            row("StatusCode") = "202"
+        Next
+        Dim errorsBefore = ErrorLog()
+
+        Program.Func_SendInvoice()
+
+        Assert.Equal(0, Api.TokenRequests)
+        Assert.Equal(0, Api.Submissions)
+        Assert.Equal(errorsBefore, ErrorLog())
+    End Sub
+
+End Class
