@@ -55,6 +55,15 @@ Public Class Service1
         Utility.SaveEventLogFile("Services Stop", "")
 
     End Sub
+    ''' <summary>
+    ''' Each tick runs one send pass with the timer off, so passes never overlap; the timer comes
+    ''' back on only while the service is still started.
+    ''' </summary>
+    Private Sub myTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles myTimer.Elapsed
+        myTimer.Enabled = False
+        Func_SendInvoice()
+        myTimer.Enabled = _isStart
+    End Sub
 #End Region
 
     'UserService overrides dispose to clean up the component list.

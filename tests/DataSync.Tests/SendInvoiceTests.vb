@@ -29,9 +29,13 @@ Public Class SendInvoiceTests
         Return Cloud.Data.Tables("Invoice").Select("H_E_InvoiceNumber = '" & number & "'")(0)
     End Function
 
-    Private Function ErrorLog() As String
-        Dim file As String = Path.Combine(Application.StartupPath, "Log", "Error_" & Date.Now.ToString("yyyyMMdd") & ".Log")
+    Private Function ReadLog(name As String) As String
+        Dim file As String = Path.Combine(Application.StartupPath, "Log", String.Format(name, Date.Now.ToString("yyyyMMdd")))
         Return If(IO.File.Exists(file), IO.File.ReadAllText(file), "")
+    End Function
+
+    Private Function ErrorLog() As String
+        Return ReadLog("Error_{0}.Log")
     End Function
 
     Private Function Submitted(number As String) As JObject
@@ -129,6 +133,37 @@ Public Class SendInvoiceTests
         Assert.Equal(0, Api.TokenRequests)
         Assert.Equal(0, Api.Submissions)
         Assert.Equal(errorsBefore, ErrorLog())
+    End Sub
+
+    Private Class StartableService
+        Inherits Service1
+        Public Sub Start()
+            OnStart(Nothing)
+        End Sub
+        Public Sub Halt()
+            OnStop()
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub ServiceSendsOnItsTicksUntilStopped()
+        Dim eventsBefore = ReadLog("Event_Log_{0}.txt")
+        Dim service As New StartableService
+        service.Start()
+        Dim waited = Stopwatch.StartNew()
+        Do While IsDBNull(Invoice("INV-1001")("StatusCode")) AndAlso waited.Elapsed.TotalSeconds < 30
+            Threading.Thread.Sleep(200)
+        Loop
+        service.Halt()
+
+        Assert.Equal("202", Invoice("INV-1001")("StatusCode"))
+        ' Past the rest of the pass (its 5 s wait for the details) and one more 10 s interval.
+        Threading.Thread.Sleep(17000)
+        Assert.True(IsDBNull(Invoice("INV-1002")("StatusCode")))
+        Dim events = ReadLog("Event_Log_{0}.txt").Substring(eventsBefore.Length)
+        Assert.Contains(" : Services Start", events)
+        Assert.Contains(" : Services Stop", events)
+        service.Dispose()
     End Sub
 
 End Class
