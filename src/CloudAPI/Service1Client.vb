@@ -54,11 +54,11 @@ Namespace CloudAPI
         End Function
         
         ''' <summary>
-        ''' The Async forms send the same request and return a Task. Exceptions surface when the
-        ''' Task is awaited.
+        ''' The Async forms send the same request from a worker thread and return a Task. Exceptions
+        ''' surface when the Task is awaited.
         ''' </summary>
         Public Function Cloud_GetInvoiceDataAsync() As System.Threading.Tasks.Task(Of System.Data.DataSet) Implements DataSync.CloudAPI.IService1.Cloud_GetInvoiceDataAsync
-            Return MyBase.Channel.Cloud_GetInvoiceDataAsync
+            Return System.Threading.Tasks.Task.Run(Function() Cloud_GetInvoiceData())
         End Function
         
         Public Function Cloud_UpdateSubmitStatus_Invoice(ByVal strSubmissionUid As String, ByVal strUUID As String, ByVal strSummitedInvNumber As String, ByVal strStatusCode As String, ByVal strStatusContent As String) As System.Data.DataSet Implements DataSync.CloudAPI.IService1.Cloud_UpdateSubmitStatus_Invoice
@@ -66,7 +66,7 @@ Namespace CloudAPI
         End Function
         
         Public Function Cloud_UpdateSubmitStatus_InvoiceAsync(ByVal strSubmissionUid As String, ByVal strUUID As String, ByVal strSummitedInvNumber As String, ByVal strStatusCode As String, ByVal strStatusContent As String) As System.Threading.Tasks.Task(Of System.Data.DataSet) Implements DataSync.CloudAPI.IService1.Cloud_UpdateSubmitStatus_InvoiceAsync
-            Return MyBase.Channel.Cloud_UpdateSubmitStatus_InvoiceAsync(strSubmissionUid, strUUID, strSummitedInvNumber, strStatusCode, strStatusContent)
+            Return System.Threading.Tasks.Task.Run(Function() Cloud_UpdateSubmitStatus_Invoice(strSubmissionUid, strUUID, strSummitedInvNumber, strStatusCode, strStatusContent))
         End Function
         
         ''' <summary>
@@ -77,7 +77,7 @@ Namespace CloudAPI
         End Function
         
         Public Function Cloud_InsertTokenAsync(ByVal strAccessToken As String, ByVal intExpiresIn As Integer, ByVal strTokenType As String, ByVal strScope As String) As System.Threading.Tasks.Task(Of System.Data.DataSet) Implements DataSync.CloudAPI.IService1.Cloud_InsertTokenAsync
-            Return MyBase.Channel.Cloud_InsertTokenAsync(strAccessToken, intExpiresIn, strTokenType, strScope)
+            Return System.Threading.Tasks.Task.Run(Function() Cloud_InsertToken(strAccessToken, intExpiresIn, strTokenType, strScope))
         End Function
         
         ''' <summary>
@@ -89,7 +89,7 @@ Namespace CloudAPI
         End Function
         
         Public Function Cloud_UpdateDocData_InvoiceAsync(ByVal strSubmissionUid As String, ByVal strUUID As String, ByVal strLongID As String, ByVal strStatusContent As String, ByVal imageData() As Byte) As System.Threading.Tasks.Task(Of System.Data.DataSet) Implements DataSync.CloudAPI.IService1.Cloud_UpdateDocData_InvoiceAsync
-            Return MyBase.Channel.Cloud_UpdateDocData_InvoiceAsync(strSubmissionUid, strUUID, strLongID, strStatusContent, imageData)
+            Return System.Threading.Tasks.Task.Run(Function() Cloud_UpdateDocData_Invoice(strSubmissionUid, strUUID, strLongID, strStatusContent, imageData))
         End Function
     End Class
 End Namespace

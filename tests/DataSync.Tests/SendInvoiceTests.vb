@@ -135,6 +135,18 @@ Public Class SendInvoiceTests
         Assert.Equal(errorsBefore, ErrorLog())
     End Sub
 
+    <Fact>
+    Public Sub ClientAsyncFormsSendTheSameOperations()
+        Dim client As New CloudAPI.Service1Client
+        Assert.Equal("1", client.Cloud_InsertTokenAsync("T1", 3600, "Bearer", "InvoicingAPI").Result.Tables(0).Rows(0)("strResultCode"))
+        Dim data = client.Cloud_GetInvoiceDataAsync().Result
+        Assert.Equal("INV-1001", data.Tables(0).Rows(0)("H_E_InvoiceNumber"))
+        Assert.Equal("T1", data.Tables(2).Rows(0)("Token_AccessToken"))
+        Assert.Equal("1", client.Cloud_UpdateSubmitStatus_InvoiceAsync("S1", "U1", "INV-1001", "202", "{}").Result.Tables(0).Rows(0)("strResultCode"))
+        Assert.Equal("1", client.Cloud_UpdateDocData_InvoiceAsync("S1", "U1", "L1", "{}", {1, 2}).Result.Tables(0).Rows(0)("strResultCode"))
+        Assert.Equal("L1", Invoice("INV-1001")("LongID"))
+    End Sub
+
     Private Class StartableService
         Inherits Service1
         Public Sub Start()
