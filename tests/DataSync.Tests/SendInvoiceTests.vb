@@ -136,6 +136,25 @@ Public Class SendInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub ConsoleProgramPollsAndSendsOneInvoiceAPass()
+        Dim program = Process.Start(New ProcessStartInfo("mono", "DataSync.exe") With {.UseShellExecute = False, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory})
+        Try
+            Dim waited = Stopwatch.StartNew()
+            Do While IsDBNull(Invoice("INV-1002")("StatusCode")) AndAlso waited.Elapsed.TotalSeconds < 60
+                Threading.Thread.Sleep(200)
+            Loop
+        Finally
+            program.Kill()
+        End Try
+
+        Assert.Equal("202", Invoice("INV-1001")("StatusCode"))
+        Assert.Equal("202", Invoice("INV-1002")("StatusCode"))
+        Assert.Equal(1, Api.TokenRequests)
+        Dim events = File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Log", "Event_Log_" & Date.Now.ToString("yyyyMMdd") & ".txt"))
+        Assert.Contains(" : Auto Program Start", events)
+    End Sub
+
+    <Fact>
     Public Sub ClientAsyncFormsSendTheSameOperations()
         Dim client As New CloudAPI.Service1Client
         Assert.Equal("1", client.Cloud_InsertTokenAsync("T1", 3600, "Bearer", "InvoicingAPI").Result.Tables(0).Rows(0)("strResultCode"))
@@ -176,6 +195,21 @@ Public Class SendInvoiceTests
         Assert.Contains(" : Services Start", events)
         Assert.Contains(" : Services Stop", events)
         service.Dispose()
+    End Sub
+
+End Class
+
+Public Class ProjectInstallerTests
+
+    <Fact>
+    Public Sub InstallUtilRunsTheInstallerOnTheExecutable()
+        For Each arguments In {"/usr/lib/mono/4.5/installutil.exe DataSync.exe", "/usr/lib/mono/4.5/installutil.exe /u DataSync.exe"}
+            Dim tool = Process.Start(New ProcessStartInfo("mono", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory})
+            Dim output = tool.StandardOutput.ReadToEnd()
+            tool.WaitForExit()
+            Assert.Equal(0, tool.ExitCode)
+            Assert.Contains(If(arguments.Contains(" /u "), "OnAfterUninstall", "OnCommitted"), output)
+        Next
     End Sub
 
 End Class
