@@ -75,6 +75,22 @@ Public Class SendInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub QrFileIsKeptWhenTheCloudFindsNoInvoiceForTheDocument()
+        Dim pass As New Threading.Thread(AddressOf Program.Func_SendInvoice)
+        pass.Start()
+        Dim row = Invoice("INV-1001")
+        Do While IsDBNull(row("UUID"))
+            Threading.Thread.Sleep(50)
+        Loop
+        Dim uuid As String = row("UUID")
+        row("UUID") = "moved"
+        pass.Join()
+
+        Assert.True(IsDBNull(row("LongID")))
+        Assert.True(File.Exists(Path.Combine("QR", uuid & ".jpg")))
+    End Sub
+
+    <Fact>
     Public Sub SecondInvoiceReusesTheStoredTokenAndLeavesItsEmptyPartsOut()
         Program.Func_SendInvoice()
         Program.Func_SendInvoice()
