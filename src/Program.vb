@@ -323,7 +323,7 @@ Module Program
                             strH_Incoterms = Obj_DS.Tables(0).Rows(0).Item("H_Incoterms")
                         End If
 
-                        If strH_CustomForm1to9RefNo <> "" Or strFtaVal2 <> "" Or strH_CustomForm2 <> "" Or strH_Incoterms <> "" Then
+                        If strH_CustomForm1to9RefNo <> "" Or strH_FTAInfo <> "" Or strH_CustomForm2 <> "" Or strH_Incoterms <> "" Then
                             Dim addDocList As New List(Of DocumentInvoice.AdditionalDocumentReference)
                             'additionalDocumentReference
                             Dim _addfather As DocumentInvoice.AdditionalDocumentReference
@@ -350,7 +350,7 @@ Module Program
                                 addDocList.Add(_addfather)
                             End If
 
-                            If strFtaVal2 <> "" Then
+                            If strH_FTAInfo <> "" Then
                                 _addChild = New DocumentInvoice.AdditionalDocumentReference
                                 Dim bld_ID As New List(Of Invoice_Initial_ID.ID)
                                 Dim bld_ID101 As New Invoice_Initial_ID.ID
@@ -500,10 +500,10 @@ Module Program
                             Dim strSpGSTID_TIN As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingTIN")
                             Dim strSpGSTID_TINScheme As String = "TIN"
                             Dim strSpGSTRegNo As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingID")
-                            Dim Ref_Buyer_ID2() As String = Split(strBuyerRegId, ":")
+                            Dim Ref_Buyer_ID2() As String = Split(strSpGSTRegNo, ":")
 
-                            Dim strSpGSTIDvalue As String = Ref_Buyer_ID(1)
-                            Dim strSpGSTIDscheme As String = Ref_Buyer_ID(0)
+                            Dim strSpGSTIDvalue As String = Ref_Buyer_ID2(1)
+                            Dim strSpGSTIDscheme As String = Ref_Buyer_ID2(0)
                             Dim strSpGSTCityName As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingCity")
                             Dim strSpGSTPostalZone As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingPostal")
                             Dim strSpGSTCountrySubEntity As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingState")
@@ -2356,7 +2356,7 @@ Module Program
         strMethodLog = "Func_GetDocumentDetails - "
         ' The version is fixed at 1.0 here and does not follow the invoice version used for
         ' submission.
-        strURL = "/api/v1.0/documents/{uuid}/details"
+        strURL = "api/v1.0/documents/{uuid}/details"
 
         Try
 
@@ -2411,8 +2411,7 @@ Module Program
 
                 End If
 
-                ' Errors in QR creation or in the cloud update are caught here without being
-                ' logged. Neither the error log nor the outer catch records them.
+                ' Errors in QR creation or in the cloud update are caught and logged here.
                 Try
 
                     Dim Obj_Service = New CloudAPI.Service1Client
@@ -2460,6 +2459,7 @@ Module Program
                         End If
                     End If
                 Catch ex As Exception
+                    SaveErrorLogFile(strMethodLog & ex.Message, "")
                 End Try
 
             End If

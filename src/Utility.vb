@@ -5,7 +5,7 @@ Public Class Utility
     ''' Any failure, including a locked or unwritable file, is caught here, so logging never throws
     ''' to the caller.
     ''' </summary>
-    Public Shared Sub SaveErrorLogFile(strData As String, Optional ErrInfo As String = "")
+    Public Shared Sub SaveErrorLogFile(strData As String, Optional ByRef ErrInfo As String = "")
 
         Dim cmdText As String = ""
         Dim objStreamWriter As StreamWriter
@@ -36,7 +36,7 @@ Public Class Utility
 
     End Sub
 
-    Public Shared Sub SaveEventLogFile(strData As String, Optional ErrInfo As String = "")
+    Public Shared Sub SaveEventLogFile(strData As String, Optional ByRef ErrInfo As String = "")
 
         Dim objStreamWriter As StreamWriter
         Try
@@ -55,7 +55,7 @@ Public Class Utility
 
     End Sub
 
-    Public Shared Sub SaveTransLogFile(strData As String, Optional ErrInfo As String = "")
+    Public Shared Sub SaveTransLogFile(strData As String, Optional ByRef ErrInfo As String = "")
 
         Dim cmdText As String = ""
         Dim objStreamWriter As StreamWriter
@@ -75,7 +75,7 @@ Public Class Utility
 
     End Sub
 
-    Public Shared Sub SaveActionLogFile(strData As String, Optional ErrInfo As String = "")
+    Public Shared Sub SaveActionLogFile(strData As String, Optional ByRef ErrInfo As String = "")
 
         Try
             Dim objStreamWriter As StreamWriter

@@ -46,7 +46,7 @@ Public Class TaxApi
             Dim status As Integer
             Dim answer As String = ""
             SyncLock Accepted
-                status = Handle(request.HttpMethod, request.Url.AbsolutePath.TrimStart("/"c), request.Headers("Authorization"), body, answer)
+                status = Handle(request.HttpMethod, request.Url.AbsolutePath.Substring(1), request.Headers("Authorization"), body, answer)
             End SyncLock
             Console.WriteLine("[tax api] " & request.HttpMethod & " " & request.Url.AbsolutePath & " -> " & status & " " & answer)
             Dim bytes = Encoding.UTF8.GetBytes(answer)

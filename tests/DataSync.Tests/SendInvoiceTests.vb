@@ -60,6 +60,7 @@ Public Class SendInvoiceTests
         Assert.Equal("BRN", CStr(inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification[1].ID[0].schemeID")))
         Assert.Equal("201901234567", CStr(inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification[1].ID[0]._")))
         Assert.Equal("202001234568", CStr(inv.SelectToken("AccountingCustomerParty[0].Party[0].PartyIdentification[1].ID[0]._")))
+        Assert.Equal("202101234569", CStr(inv.SelectToken("Delivery[0].DeliveryParty[0].PartyIdentification[1].ID[0]._")))
         Assert.Equal(4, inv.SelectToken("AccountingSupplierParty[0].Party[0].PartyIdentification").Count())
         For Each section In {"InvoicePeriod", "BillingReference", "Delivery", "PaymentMeans", "PaymentTerms", "PrepaidPayment", "TaxTotal", "LegalMonetaryTotal", "TaxExchangeRate"}
             Assert.NotNull(inv(section))
@@ -91,6 +92,22 @@ Public Class SendInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub QrFailureIsLoggedAndNoDocumentDataStored()
+        If Directory.Exists("QR") Then Directory.Delete("QR", True)
+        File.WriteAllText("QR", "")
+        Dim errorsBefore = ErrorLog()
+        Try
+            Program.Func_SendInvoice()
+        Finally
+            File.Delete("QR")
+        End Try
+
+        Assert.Equal("202", Invoice("INV-1001")("StatusCode"))
+        Assert.True(IsDBNull(Invoice("INV-1001")("LongID")))
+        Assert.Contains(" : Func_GetDocumentDetails - ", ErrorLog().Substring(errorsBefore.Length))
+    End Sub
+
+    <Fact>
     Public Sub SecondInvoiceReusesTheStoredTokenAndLeavesItsEmptyPartsOut()
         Program.Func_SendInvoice()
         Program.Func_SendInvoice()
@@ -98,7 +115,7 @@ Public Class SendInvoiceTests
         Assert.Equal(1, Api.TokenRequests)
         Assert.Equal("202", Invoice("INV-1002")("StatusCode"))
         Dim inv = Submitted("INV-1002")("Invoice")(0)
-        For Each section In {"Delivery", "PaymentMeans", "PaymentTerms", "PrepaidPayment", "AllowanceCharge"}
+        For Each section In {"AdditionalDocumentReference", "Delivery", "PaymentMeans", "PaymentTerms", "PrepaidPayment", "AllowanceCharge"}
             Assert.Null(inv(section))
         Next
         Assert.Null(inv.SelectToken("AccountingSupplierParty[0].AdditionalAccountID"))
