@@ -27,8 +27,6 @@ Module Program
         intCnt = 0
         intMaxRetry = 20
         Try
-            Dim strTime As String = Format(Date.Now, "HH:mm")
-            Dim strTime2 As Date = Convert.ToDateTime(strTime)
 
             'start
             Do Until intCnt = intMaxRetry
@@ -2387,7 +2385,6 @@ Module Program
                 Dim _Root As GetDocumentDetails.Root = JsonConvert.DeserializeObject(Of GetDocumentDetails.Root)(response.Content)
 
                 Dim strContent As String = response.Content
-                Dim strContent2 As String = JsonConvert.SerializeObject(response.Content)
 
                 SaveTransLogFile("Content: " & strContent, "")
 

@@ -84,7 +84,7 @@ Public Class Utility
             Dim folderPath As String = AppDomain.CurrentDomain.BaseDirectory() & "Log"
             If Not Directory.Exists(folderPath) Then Directory.CreateDirectory(folderPath)
 
-            FileName = folderPath & System.Convert.ToString("\Action_" & Date.Now.ToString("yyyyMMdd") & ".Log")
+            FileName = folderPath & "\Action_" & Date.Now.ToString("yyyyMMdd") & ".Log"
 
             If (System.IO.File.Exists(FileName)) Then
                 objStreamWriter = New StreamWriter(FileName, True)
@@ -92,8 +92,8 @@ Public Class Utility
                 objStreamWriter = New StreamWriter(FileName, False)
             End If
             ' Each entry is also echoed to the console as well as written to the file.
-            System.Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy") & "  " & DateTime.Now.ToString("hh:mm:ss tt") & System.Convert.ToString(" : ") & strData)
-            objStreamWriter.WriteLine(DateTime.Now.ToString("dd/MM/yyyy") & "  " & DateTime.Now.ToString("hh:mm:ss tt") & System.Convert.ToString(" : ") & strData)
+            System.Console.WriteLine(DateTime.Now.ToString("dd/MM/yyyy") & "  " & DateTime.Now.ToString("hh:mm:ss tt") & " : " & strData)
+            objStreamWriter.WriteLine(DateTime.Now.ToString("dd/MM/yyyy") & "  " & DateTime.Now.ToString("hh:mm:ss tt") & " : " & strData)
             objStreamWriter.WriteLine()
             objStreamWriter.Close()
         Catch ex As Exception
