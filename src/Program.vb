@@ -117,10 +117,10 @@ Module Program
                         ' Expects day/month/year text and turns "dd/MM/yyyy" into "yyyy-MM-dd".
                         ' Fewer than three parts throws IndexOutOfRangeException and the invoice
                         ' is skipped. No range or digit checks are made.
-                        Dim RefaIssueDate() As String = Split(strIssueDate, "/")
+                        Dim Ref_IssueDate() As String = Split(strIssueDate, "/")
 
                         Dim strIssueDate_Final As String = ""
-                        strIssueDate_Final = RefaIssueDate(2) + "-" + RefaIssueDate(1) + "-" + RefaIssueDate(0)
+                        strIssueDate_Final = Ref_IssueDate(2) + "-" + Ref_IssueDate(1) + "-" + Ref_IssueDate(0)
 
                         ' The "Z" suffix declares the time as UTC, but the column value is
                         ' appended unchanged, without any time-zone conversion.
@@ -299,7 +299,7 @@ Module Program
                             strH_CustomForm1to9RefNo = Obj_DS.Tables(0).Rows(0).Item("H_CustomForm1to9RefNo")
                         End If
 
-                        Dim strFtaVal As String = "CustomsImportForm" 'Custom Form 1 to 9
+                        Dim strCustomFormVal As String = "CustomsImportForm" 'Custom Form 1 to 9
 
                         If IsDBNull(Obj_DS.Tables(0).Rows(0).Item("H_FTAInfo")) = False Then
                             strH_FTAInfo = Obj_DS.Tables(0).Rows(0).Item("H_FTAInfo")
@@ -324,12 +324,12 @@ Module Program
                         If strH_CustomForm1to9RefNo <> "" Or strH_FTAInfo <> "" Or strH_CustomForm2 <> "" Or strH_Incoterms <> "" Then
                             Dim addDocList As New List(Of DocumentInvoice.AdditionalDocumentReference)
                             'additionalDocumentReference
-                            Dim _addfather As DocumentInvoice.AdditionalDocumentReference
-                            Dim _addChild As DocumentInvoice.AdditionalDocumentReference
-                            Dim _addGrandchild As DocumentInvoice.AdditionalDocumentReference
+                            Dim _addCustomForm As DocumentInvoice.AdditionalDocumentReference
+                            Dim _addFTA As DocumentInvoice.AdditionalDocumentReference
+                            Dim _addCustomForm2 As DocumentInvoice.AdditionalDocumentReference
 
                             If strH_CustomForm1to9RefNo <> "" Then
-                                _addfather = New DocumentInvoice.AdditionalDocumentReference
+                                _addCustomForm = New DocumentInvoice.AdditionalDocumentReference
                                 Dim bld_ID As New List(Of Invoice_Initial_ID.ID)
                                 Dim bld_ID101 As New Invoice_Initial_ID.ID
                                 Dim bld_Type2 As New List(Of DocumentInvoice.DocumentType)
@@ -340,16 +340,16 @@ Module Program
                                 bld_ID.Add(bld_ID101)
 
                                 bld_Type101 = New DocumentInvoice.DocumentType()
-                                bld_Type101.P__P = strFtaVal
+                                bld_Type101.P__P = strCustomFormVal
                                 bld_Type2.Add(bld_Type101)
 
-                                _addfather.ID = bld_ID
-                                _addfather.DocumentType = bld_Type2
-                                addDocList.Add(_addfather)
+                                _addCustomForm.ID = bld_ID
+                                _addCustomForm.DocumentType = bld_Type2
+                                addDocList.Add(_addCustomForm)
                             End If
 
                             If strH_FTAInfo <> "" Then
-                                _addChild = New DocumentInvoice.AdditionalDocumentReference
+                                _addFTA = New DocumentInvoice.AdditionalDocumentReference
                                 Dim bld_ID As New List(Of Invoice_Initial_ID.ID)
                                 Dim bld_ID101 As New Invoice_Initial_ID.ID
                                 Dim bld_Type2 As New List(Of DocumentInvoice.DocumentType)
@@ -367,14 +367,14 @@ Module Program
                                 addDocDesc01.P__P = strH_FTAInfo
                                 addDocDesc.Add(addDocDesc01)
 
-                                _addChild.ID = bld_ID
-                                _addChild.DocumentType = bld_Type2
-                                _addChild.DocumentDescription = addDocDesc
-                                addDocList.Add(_addChild)
+                                _addFTA.ID = bld_ID
+                                _addFTA.DocumentType = bld_Type2
+                                _addFTA.DocumentDescription = addDocDesc
+                                addDocList.Add(_addFTA)
                             End If
 
                             If strH_CustomForm2 <> "" Then
-                                _addGrandchild = New DocumentInvoice.AdditionalDocumentReference
+                                _addCustomForm2 = New DocumentInvoice.AdditionalDocumentReference
                                 Dim bld_ID As New List(Of Invoice_Initial_ID.ID)
                                 Dim bld_Type3 As New List(Of DocumentInvoice.DocumentType)
                                 Dim addDocDesc As New List(Of DocumentInvoice.DocumentDescription)
@@ -388,9 +388,9 @@ Module Program
                                 bld_Type103.P__P = strCustomForm2Val
                                 bld_Type3.Add(bld_Type103)
 
-                                _addGrandchild.ID = bld_ID
-                                _addGrandchild.DocumentType = bld_Type3
-                                addDocList.Add(_addGrandchild)
+                                _addCustomForm2.ID = bld_ID
+                                _addCustomForm2.DocumentType = bld_Type3
+                                addDocList.Add(_addCustomForm2)
                             End If
 
                             If strH_Incoterms <> "" Then
@@ -498,10 +498,10 @@ Module Program
                             Dim strSpGSTID_TIN As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingTIN")
                             Dim strSpGSTID_TINScheme As String = "TIN"
                             Dim strSpGSTRegNo As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingID")
-                            Dim Ref_Buyer_ID2() As String = Split(strSpGSTRegNo, ":")
+                            Dim Ref_Shipping_ID() As String = Split(strSpGSTRegNo, ":")
 
-                            Dim strSpGSTIDvalue As String = Ref_Buyer_ID2(1)
-                            Dim strSpGSTIDscheme As String = Ref_Buyer_ID2(0)
+                            Dim strSpGSTIDvalue As String = Ref_Shipping_ID(1)
+                            Dim strSpGSTIDscheme As String = Ref_Shipping_ID(0)
                             Dim strSpGSTCityName As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingCity")
                             Dim strSpGSTPostalZone As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingPostal")
                             Dim strSpGSTCountrySubEntity As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingState")
@@ -511,7 +511,7 @@ Module Program
                             Dim strSpGSTCntrycode As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingCountry")
                             Dim strSpGSTCntryListID As String = "ISO3166-1" '(compulsory field)
                             Dim strSpGSTCntryAgenyID As String = "6" '(compulsory field)
-                            Dim _RrgName As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingID")
+                            Dim strSpShipmentID As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingID")
                             ' These are fixed values. The shipment always carries a charge flagged
                             ' "true", with reason "Service charge" and amount "0" in the document
                             ' currency.
@@ -520,7 +520,7 @@ Module Program
                             Dim strSpSCAmount As String = "0" '(optional field)
                             Dim strSpSCAmtCurr As String = _documentCurrencyCode
 
-                            _Invoice.Delivery = Set_Delivery(strSpGSTID_TIN, strSpGSTID_TINScheme, strSpGSTIDvalue, strSpGSTIDscheme, strSpGSTCityName, strSpGSTPostalZone, strSpGSTCountrySubEntity, strSpGSTCAddrLine1, strSpGSTAddrLine2, strSpGSTAddrLine3, strSpGSTCntrycode, strSpGSTCntryListID, strSpGSTCntryAgenyID, strShippingName, _RrgName, strSupplySpCharge, strSpSCReason, strSpSCAmount, strSpSCAmtCurr)
+                            _Invoice.Delivery = Set_Delivery(strSpGSTID_TIN, strSpGSTID_TINScheme, strSpGSTIDvalue, strSpGSTIDscheme, strSpGSTCityName, strSpGSTPostalZone, strSpGSTCountrySubEntity, strSpGSTCAddrLine1, strSpGSTAddrLine2, strSpGSTAddrLine3, strSpGSTCntrycode, strSpGSTCntryListID, strSpGSTCntryAgenyID, strShippingName, strSpShipmentID, strSupplySpCharge, strSpSCReason, strSpSCAmount, strSpSCAmtCurr)
 
                         End If
 
