@@ -511,7 +511,6 @@ Module Program
                             Dim strSpGSTCntrycode As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingCountry")
                             Dim strSpGSTCntryListID As String = "ISO3166-1" '(compulsory field)
                             Dim strSpGSTCntryAgenyID As String = "6" '(compulsory field)
-                            Dim strSpShipmentID As String = Obj_DS.Tables(0).Rows(0).Item("H_ShippingID")
                             ' These are fixed values. The shipment always carries a charge flagged
                             ' "true", with reason "Service charge" and amount "0" in the document
                             ' currency.
@@ -520,7 +519,7 @@ Module Program
                             Dim strSpSCAmount As String = "0" '(optional field)
                             Dim strSpSCAmtCurr As String = _documentCurrencyCode
 
-                            _Invoice.Delivery = Set_Delivery(strSpGSTID_TIN, strSpGSTID_TINScheme, strSpGSTIDvalue, strSpGSTIDscheme, strSpGSTCityName, strSpGSTPostalZone, strSpGSTCountrySubEntity, strSpGSTCAddrLine1, strSpGSTAddrLine2, strSpGSTAddrLine3, strSpGSTCntrycode, strSpGSTCntryListID, strSpGSTCntryAgenyID, strShippingName, strSpShipmentID, strSupplySpCharge, strSpSCReason, strSpSCAmount, strSpSCAmtCurr)
+                            _Invoice.Delivery = Set_Delivery(strSpGSTID_TIN, strSpGSTID_TINScheme, strSpGSTIDvalue, strSpGSTIDscheme, strSpGSTCityName, strSpGSTPostalZone, strSpGSTCountrySubEntity, strSpGSTCAddrLine1, strSpGSTAddrLine2, strSpGSTAddrLine3, strSpGSTCntrycode, strSpGSTCntryListID, strSpGSTCntryAgenyID, strShippingName, strSpGSTRegNo, strSupplySpCharge, strSpSCReason, strSpSCAmount, strSpSCAmtCurr)
 
                         End If
 
